@@ -265,6 +265,12 @@ Public Class Remotelb
                                                                               ByVal vWriteToLogProc As TProcWithPChar, _
                                                                               ByVal vPort As String, _
                                                                               ByVal vAddr As String)
+    Public Sub CreateClientAndMakeConnectionToServer(ByVal vPort As String, ByVal vAddr As String)
+        ServerProcessProcDelegate = New TProcWithPChar(AddressOf ServerProcessProc)
+        writeLineToLogWindowDelegate = New TProcWithPChar(AddressOf writeLineToLogWindow)
+        CreateClientAndMakeConnectionToServer(ServerProcessProcDelegate, writeLineToLogWindowDelegate, vPort, vAddr)
+    End Sub
+
     Declare Sub MakeClientServertCloseConnectionAndFree Lib "remotelb.dll" ()
     Declare Sub MakeClientConnectionToServer Lib "remotelb.dll" (ByVal FailedErrDisplay As Boolean)
     Declare Sub MakeClientDisconnectionFromServer Lib "remotelb.dll" ()
@@ -423,6 +429,12 @@ Public Class Remotelb
                             ByVal vWriteToLogProc As TProcWithPChar, _
                                                         ByVal vPort As String, _
                             ByVal vAddr As String)
+    Public Sub CreateClientAndMakeConnectionToServer_CINDEX(ByVal index As Integer, ByVal vPort As String, ByVal vAddr As String)
+        ServerProcessProcDelegate = New TProcWithPChar(AddressOf ServerProcessProc)
+        writeLineToLogWindowDelegate = New TProcWithPChar(AddressOf writeLineToLogWindow)
+        CreateClientAndMakeConnectionToServer_CINDEX(index, ServerProcessProcDelegate, writeLineToLogWindowDelegate, vPort, vAddr)
+    End Sub
+
     ''' <summary>
     ''' Passes Nothing for every callback, so this path never raises OnServerProcess,
     ''' OnWriteLineToLogWindow, OnClientConnect or onClientDisconnect. Incoming lines have to be
