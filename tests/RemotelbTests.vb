@@ -1,5 +1,5 @@
 ' The test process is the server; the control-program stand-in runs as a child process.
-Public Class JobTests
+Public Class RemotelbTests
     Implements IDisposable
 
     Private ReadOnly rl As New Remotelb
@@ -73,7 +73,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job01_SingleClientServerWithEvents()
+    Public Sub SingleClientServerWithEvents()
         EnableWriteEventsToLog(False)
         Connect()
         Assert.Equal({"connect"}, events)
@@ -92,7 +92,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job02_WindowAndApplicationControl()
+    Public Sub WindowAndApplicationControl()
         Dim standIn = Connect()
         SEND_CMD_ShowMainForm()
         SEND_CMD_HideMainForm()
@@ -105,7 +105,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job03_DeviceOperations()
+    Public Sub DeviceOperations()
         Dim back(0) As Byte
         Connect(device:=True)
         Run(AddressOf SEND_CMD_BlankCheckDevice, "oprGood")
@@ -159,7 +159,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job04_DeviceSelection()
+    Public Sub DeviceSelection()
         Connect()
         SEND_CMD_SelectDevice("Atmel", "AT29C512")
         Expect("selectdeviceresult:good")
@@ -177,7 +177,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job05_Files()
+    Public Sub Files()
         Dim name = Path.GetTempFileName(), data = Enumerable.Range(0, 256).Select(Function(i) CByte(i)).ToArray()
         File.WriteAllBytes(name, data)
         Connect(device:=True)
@@ -201,7 +201,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job06_Queries()
+    Public Sub Queries()
         Connect("credits=7")
         SEND_CMD_Quest_is_Client_Ready()
         Expect("clienprogramisreadyanswer:isready")
@@ -216,7 +216,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job07_CommandLineParameters()
+    Public Sub CommandLineParameters()
         Dim name = Path.GetTempFileName()
         Connect(device:=True)
         SEND_CMD_PROCESS_CMDLINE("/loadfile:" & name & " /programdevice")
@@ -228,7 +228,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job08_BufferAccess()
+    Public Sub BufferAccess()
         Dim data As Byte() = {&HDE, &HAD, &HBE, &HEF}, back(3) As Byte
         Connect(device:=True)
         Assert.Equal(0, SEND_CMD_WBUFFER(252, data, 4, 5000))
@@ -244,7 +244,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job09_DeviceChecksum()
+    Public Sub DeviceChecksum()
         Dim checksum As Integer
         Connect(device:=True)
         SEND_CMD_WBUFFER(0, {CByte(1), CByte(2)}, 2, 5000)
@@ -260,7 +260,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job10_SettingsAndSelfTests()
+    Public Sub SettingsAndSelfTests()
         Connect()
         SEND_CMD_AutoYES_Mode(1)
         SEND_CMD_SoundMode_CINDEX(0, SoundMode.PcSpeakerShort)
@@ -271,7 +271,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job11_IspCablePrompt()
+    Public Sub IspCablePrompt()
         Connect("isp", True)
         SEND_CMD_EraseDevice()
         Expect("msgboxconnectisp")
@@ -282,7 +282,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job12_MultiprogrammingServer()
+    Public Sub MultiprogrammingServer()
         SetMultiprogRCValidationKey("k7")
         rl.CreateServerAndMakeListenToMultiClients(port)
         StartStandIn("site=1 key=k7")
@@ -300,7 +300,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job13_PollingInsteadOfEvents()
+    Public Sub PollingInsteadOfEvents()
         Connect()
         Assert.Null(GetCommandStringFromFIFO())
         SEND_CMD_HideMainForm()
@@ -311,7 +311,7 @@ Public Class JobTests
     End Sub
 
     <Fact>
-    Public Sub Job14_ClientRole()
+    Public Sub ClientRole()
         ' The stand-in is a client: started before the server is there, it tries again until it connects.
         StartStandIn()
         Thread.Sleep(2000)
