@@ -13,9 +13,10 @@ Module ControlProgram
     Dim opType As String = "none", lastOp As String, opBusy, waitIsp As Boolean, progress As Integer
     Dim opResult As TOpResultForRemote = TOpResultForRemote.oprNone
     ReadOnly sent As New List(Of String)
+    Dim wasConnected As Boolean
 
     Sub Main(args As String())
-        Dim addr = "localhost", key = "", wasConnected = False
+        Dim addr = "localhost", key = ""
         For Each a In args.Skip(1)
             Dim kv = a.Split("="c)
             Select Case kv(0)
@@ -28,6 +29,7 @@ Module ControlProgram
             End Select
         Next
         If key <> "" Then SetMultiprogRCValidationKey(key)
+        EnableWriteEventsToLog(True)
         rl.CreateClientAndMakeConnectionToServer_CINDEX(site, args(0), addr)
         Do
             If ClientIsConnected() Then
@@ -41,6 +43,11 @@ Module ControlProgram
             If opBusy AndAlso Not waitIsp Then Advance()
             Threading.Thread.Sleep(50)
         Loop
+    End Sub
+
+    ' A refused connection can be closed before the loop looks at it, so the library's note counts too.
+    Sub OnLibraryNote(note As String) Handles rl.OnWriteLineToLogWindow
+        If note.StartsWith("connected to") Then wasConnected = True
     End Sub
 
     Sub OnCommand(cmdLine As String) Handles rl.OnServerProcess
