@@ -298,16 +298,12 @@ Public Class Remotelb
     ''' pointer. Callers must handle Nothing.
     ''' </summary>
     Public Function GetCurrentPort() As String
-        Dim portPtr As IntPtr
-        portPtr = GetCurrentPortAsPtr()
-        GetCurrentPort = Marshal.PtrToStringAnsi(portPtr)
+        GetCurrentPort = Marshal.PtrToStringAnsi(GetCurrentPortAsPtr())
     End Function
 
     Private Declare Function GetCurrentAddrAsPtr Lib "remotelb.dll" Alias "GetCurrentAddr" () As IntPtr
     Public Function GetCurrentAddr() As String
-        Dim addrPtr As IntPtr
-        addrPtr = GetCurrentAddrAsPtr()
-        GetCurrentAddr = Marshal.PtrToStringAnsi(addrPtr)
+        GetCurrentAddr = Marshal.PtrToStringAnsi(GetCurrentAddrAsPtr())
     End Function
 
     Declare Sub ClientServerProcessMessages Lib "remotelb.dll" ()
@@ -379,9 +375,7 @@ Public Class Remotelb
     ''' hands back a zero pointer.
     ''' </summary>
     Public Shared Function GetCommandStringFromFIFO() As String
-        Dim sPtr As IntPtr
-        sPtr = GetCommandStringFromFIFO_AsPtr()
-        GetCommandStringFromFIFO = Marshal.PtrToStringAnsi(sPtr)
+        GetCommandStringFromFIFO = Marshal.PtrToStringAnsi(GetCommandStringFromFIFO_AsPtr())
     End Function
 
     'new ver. 8
@@ -407,9 +401,7 @@ Public Class Remotelb
     ''' empty string.
     ''' </summary>
     Public Function SEND_CMD_GET_PG4UW_VERSION(ByVal timeout As Integer) As String
-        Dim strptr As IntPtr
-        strptr = SEND_CMD_GET_PG4UW_VERSION_AsPtr(timeout)
-        SEND_CMD_GET_PG4UW_VERSION = Marshal.PtrToStringAnsi(strptr)
+        SEND_CMD_GET_PG4UW_VERSION = Marshal.PtrToStringAnsi(SEND_CMD_GET_PG4UW_VERSION_AsPtr(timeout))
     End Function
 
     'new ver >=8 for multiprogramming remote control
@@ -490,9 +482,7 @@ Public Class Remotelb
     ''' </summary>
     Public Shared Function GetCommandStringFromFIFO_CINDEX(ByVal index As Integer) As String
 
-        Dim sPtr As IntPtr
-        sPtr = GetCommandStringFromFIFO_CINDEX_AsPtr(index)
-        GetCommandStringFromFIFO_CINDEX = Marshal.PtrToStringAnsi(sPtr)
+        GetCommandStringFromFIFO_CINDEX = Marshal.PtrToStringAnsi(GetCommandStringFromFIFO_CINDEX_AsPtr(index))
     End Function
 
     Public Declare Sub SEND_MSGBOX_CONNECT_ISP_ANSWER_TO_CLIENT_CINDEX Lib "remotelb.dll" (ByVal index As Integer, ByVal answer_OK As Boolean)
@@ -525,9 +515,7 @@ Public Class Remotelb
 
     Private Declare Function SEND_CMD_GET_PG4UW_VERSION_CINDEX_AsPtr Lib "remotelb.dll" Alias "SEND_CMD_GET_PG4UW_VERSION_CINDEX" (ByVal index As Integer, ByVal timeout As Integer) As IntPtr
     Public Function SEND_CMD_GET_PG4UW_VERSION_CINDEX(ByVal index As Integer, ByVal timeout As Integer) As String
-        Dim strptr As IntPtr
-        strptr = SEND_CMD_GET_PG4UW_VERSION_CINDEX_AsPtr(index, timeout)
-        SEND_CMD_GET_PG4UW_VERSION_CINDEX = Marshal.PtrToStringAnsi(strptr)
+        SEND_CMD_GET_PG4UW_VERSION_CINDEX = Marshal.PtrToStringAnsi(SEND_CMD_GET_PG4UW_VERSION_CINDEX_AsPtr(index, timeout))
     End Function
 
     Public Declare Function SEND_CMD_CreditBox_GetTotalAvailableCredits_CINDEX Lib "remotelb.dll" (ByVal index As Integer) As Integer
@@ -537,9 +525,7 @@ Public Class Remotelb
     ''' command is silently dropped.
     ''' </summary>
     Private Sub ServerProcessProc(ByVal cmdLinePtr As IntPtr)
-        Dim read_cmd As String
-        read_cmd = Marshal.PtrToStringAnsi(cmdLinePtr)
-        RaiseEvent OnServerProcess(read_cmd)
+        RaiseEvent OnServerProcess(Marshal.PtrToStringAnsi(cmdLinePtr))
     End Sub
 
     ''' <summary>
