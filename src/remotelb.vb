@@ -14,14 +14,14 @@ Public Class Remotelb
     Private Delegate Sub TProc()
 
     ''' <summary>
-    ''' Values must stay equal to the FILEFORMAT_ constants (1 to 4), because SaveFile passes the
-    ''' number through unchanged.
+    ''' Values are the FILEFORMAT_ constants, because SaveFile passes the number through
+    ''' unchanged.
     ''' </summary>
     Public Enum Fileformat
-        binary = 1
-        intelHex = 2
-        motorola = 3
-        asciiSpace = 4
+        binary = FILEFORMAT_BINARY
+        intelHex = FILEFORMAT_INTELHEX
+        motorola = FILEFORMAT_MOTOROLA
+        asciiSpace = FILEFORMAT_ASCIISPACE
     End Enum
 
     ''' <summary>
@@ -50,10 +50,10 @@ Public Class Remotelb
     ''' be passed with only a cast.
     ''' </summary>
     Enum TOpResultForRemote As Byte
-        oprGood = (0)
-        oprFail = (1)
-        oprHWError = (2)
-        oprNone = (3)
+        oprGood = 0
+        oprFail = 1
+        oprHWError = 2
+        oprNone = 3
     End Enum
 
     'tcp message should contain something different then possibly file name
