@@ -32,11 +32,8 @@ Module ControlProgram
         EnableWriteEventsToLog(True)
         rl.CreateClientAndMakeConnectionToServer_CINDEX(site, args(0), addr)
         Do
-            If ClientIsConnected() Then
-                wasConnected = True
-            ElseIf wasConnected Then
-                Exit Do ' closeapp, or the server went away
-            Else
+            If Not ClientIsConnected() Then
+                If wasConnected Then Exit Do ' closeapp, the server went away or refused this client
                 MakeClientConnectionToServer(False)
             End If
             ClientServerProcessMessages()
@@ -45,7 +42,7 @@ Module ControlProgram
         Loop
     End Sub
 
-    ' A refused connection can be closed before the loop looks at it, so the library's note counts too.
+    ' The library notes each connection made; a refused one can be closed before the loop would see it.
     Sub OnLibraryNote(note As String) Handles rl.OnWriteLineToLogWindow
         If note.StartsWith("connected to") Then wasConnected = True
     End Sub
